@@ -100,7 +100,7 @@ Module Module1
                         ' Download und Install vom Desktop aus noch (auch still)
 
                         Dim fn As String = System.Environment.GetFolderPath(Environment.SpecialFolder.Desktop) + "\qv6_setup.exe"
-                        Dim url As String = "https://files.vendor.example/software/qv6/qv6_setup.exe"
+                        Dim url As String = My.Settings.SetupDownloadUrl
                         Try
                             My.Computer.Network.DownloadFile(url, fn, "", "", True, 10000, True, FileIO.UICancelOption.DoNothing)
                         Catch ex As Exception

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://files.vendor.example/software/qv6/qv6_setup.exe")>  _
+        Public ReadOnly Property SetupDownloadUrl() As String
+            Get
+                Return CType(Me("SetupDownloadUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
