@@ -24,6 +24,8 @@ namespace V4NET
 	/// </summary>
 	public class VException : Exception
 	{
+		public VException(int inErrorCode, string inMessage) : base(inMessage) { HResult = inErrorCode; }
+
 		public int ErrorCode
 			{ get { return HResult; } }
 		public int ErrorNumber
@@ -97,6 +99,9 @@ namespace V4NET
 	VField,
 	IVBLOB
 	{
+		public unsafe VBLOB(fbl.I_Field *pField)
+		: base(pField) { mpBlob = (fbl.I_FldBlob *)pField; }
+
 		public unsafe VBLOB()
 		{
 			bool vNOHANDLERVAR = false;
@@ -135,6 +140,11 @@ namespace V4NET
 
 	public class VSetIterator : IDisposable
 	{
+		public virtual unsafe void Dispose()
+		{
+			fbl.Ref.Release(mpIter);
+			mpIter = (fbl.SetIterator *)((void *)0);
+		}
 
 		public unsafe fbl.SetIterator *__getInternalPointerIterator()
 		{
@@ -201,6 +211,8 @@ namespace V4NET
 			}
 		}
 
+		public override unsafe IVSet Clone() { return new VArraySet((fbl.ArraySet *)mpSet->Clone()); }
+
 		public virtual unsafe fbl.ArraySet *__getInternalPointer_VArraySet()
 		{
 			return mpArraySet;
@@ -213,6 +225,17 @@ namespace V4NET
 	{
 		public unsafe VCursor()
 		{
+			mpCursor = (fbl.vsql.I_Cursor *)((void *)0);
+		}
+
+		public unsafe VCursor(fbl.vsql.I_Cursor *pCursor)
+		{
+			mpCursor = pCursor;
+		}
+
+		public virtual unsafe void Dispose()
+		{
+			fbl.Ref.Release(mpCursor);
 			mpCursor = (fbl.vsql.I_Cursor *)((void *)0);
 		}
 
@@ -290,6 +313,12 @@ namespace V4NET
 
 	public class VServer : IVServer, IDisposable
 	{
+		public virtual unsafe void Dispose()
+		{
+			fbl.Ref.Release(mpServer);
+			mpServer = (fbl.vsql.I_Server *)((void *)0);
+		}
+
 		public virtual unsafe fbl.vsql.I_Server *__getInternalPointer_Server()
 		{
 			return mpServer;
@@ -325,6 +354,8 @@ namespace V4NET
 				mpBitSet = (fbl.BitSet *)((void *)0);
 			}
 		}
+
+		public override unsafe IVSet Clone() { return new VBitSet((fbl.BitSet *)mpSet->Clone()); }
 
 		public virtual unsafe fbl.BitSet *__getInternalPointer_VBitSet()
 		{
@@ -515,6 +546,12 @@ namespace V4NET
 			}
 		}
 
+		/// <summary>
+		/// The field of an ObjectPtr and the link it stands for.
+		/// </summary>
+		internal unsafe VObjectPtr(fbl.I_Field *pField, VLink2 inLink)
+		: base(pField) { mpVNETLink = inLink; }
+
 		public override void Dispose()
 		{
 			base.Dispose();
@@ -640,6 +677,9 @@ namespace V4NET
 	VField,
 	IVString
 	{
+		public unsafe VString(fbl.I_Field *pField)
+		: base(pField) { mpStringField = (fbl.I_FldString *)pField; }
+
 		public unsafe VString()
 		{
 			bool vNOHANDLERVAR = false;
@@ -670,6 +710,9 @@ namespace V4NET
 	VBLOB,
 	IVText
 	{
+		public unsafe VText(fbl.I_Field *pField)
+		: base(pField) { mpStringField = (fbl.I_FldString *)pField; }
+
 		public unsafe VText()
 		{
 			bool vNOHANDLERVAR = false;
