@@ -105,9 +105,12 @@ public unsafe class DatabaseTests : IDisposable
 	[Fact]
 	public void LogIsFlushedOnlyWhileTheFlagIsSet()
 	{
+		Module1.gV4NET_FlushLog = true;
+		Valentina.WriteToLog("flushed");
+		string flushed = Log();
 		Module1.gV4NET_FlushLog = false;
 		Valentina.WriteToLog("held back");
-		Assert.DoesNotContain("held back", Log());
+		Assert.Equal(flushed, Log());
 		Module1.gV4NET_FlushLog = true;
 		new VDatabase().Dispose();
 		Assert.EndsWith("held back" + Environment.NewLine + Environment.NewLine + "VDatabase..ctor returns" + Environment.NewLine + Environment.NewLine, Log());
