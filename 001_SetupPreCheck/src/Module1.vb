@@ -40,7 +40,7 @@ Module Module1
                     Else
                         ' es ist schon eine Version vorhanden
                         Dim done2hours As Integer = 7200000 ' = 1000 * 60 * 60 * 2
-                        If Environment.TickCount > done2hours Then
+                        If (Environment.TickCount And &HFFFFFFFFL) > done2hours Then
                             ' Rechner läuft schon länger als 2 Stunden
                             msg = String.Format(GetMessage(3), mQv.ProductVersion)
                             status = eStatus.ask
@@ -101,13 +101,15 @@ Module Module1
 
                         Dim fn As String = System.Environment.GetFolderPath(Environment.SpecialFolder.Desktop) + "\qv6_setup.exe"
                         Dim url As String = My.Settings.SetupDownloadUrl
+                        Dim downloaded As Boolean = False
                         Try
                             My.Computer.Network.DownloadFile(url, fn, "", "", True, 10000, True, FileIO.UICancelOption.DoNothing)
+                            downloaded = True
                         Catch ex As Exception
                         End Try
 
                         ' Wurde die Datei runtergeladen?
-                        If System.IO.File.Exists(fn) Then
+                        If downloaded AndAlso System.IO.File.Exists(fn) Then
 
                             ' Setup aufrufen - silent (/silent)
                             ' und warten, bis es fertig ist
@@ -234,16 +236,17 @@ Module Module1
 
     Public Function RunExternal(ByVal exe As String, ByVal params As String, ByVal wait_until_done As Boolean) As Integer
         Try
-            Dim p As New System.Diagnostics.Process
-            p.StartInfo.FileName = exe
-            p.StartInfo.Arguments = params
-            p.Start()
-            If wait_until_done Then
-                p.WaitForExit()
-                Return p.ExitCode
-            Else
-                Return 0
-            End If
+            Using p As New System.Diagnostics.Process
+                p.StartInfo.FileName = exe
+                p.StartInfo.Arguments = params
+                p.Start()
+                If wait_until_done Then
+                    p.WaitForExit()
+                    Return p.ExitCode
+                Else
+                    Return 0
+                End If
+            End Using
         Catch ex As Exception
             Return -1
         End Try

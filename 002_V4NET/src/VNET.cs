@@ -533,8 +533,7 @@ namespace V4NET
 		{
 			bool vNOHANDLERVAR = false;
 			try {
-				// The link starts out detached. It must be set before any forwarding member or
-				// Dispose runs.
+				// The link starts out detached. It must be set before any forwarding member runs.
 				mpVNETLink = null;
 				vNOHANDLERVAR = true;
 			}
@@ -555,7 +554,7 @@ namespace V4NET
 		public override void Dispose()
 		{
 			base.Dispose();
-			mpVNETLink.Dispose();
+			mpVNETLink?.Dispose();
 		}
 
 		/// <summary>

@@ -90,5 +90,6 @@ public class LinkTests
 		detached.LinkRecords(new uint[] { 1, 2 });
 		detached.UnlinkRecords(new uint[] { 1, 2 });
 		Assert.Throws<System.NullReferenceException>(() => detached.LinkRecords(1, 2));
+		detached.Dispose();
 	}
 }
