@@ -64,7 +64,7 @@ Public Class SetupPreCheckTests
         InstallDrasaZa()
         Dim uptime As Double = Val(File.ReadAllText("/proc/uptime"))
         Dim result = Check("Escape", "qv6_setup 6.0.8.0 en")
-        If uptime > 7200 AndAlso uptime < Integer.MaxValue / 1000 Then
+        If (uptime * 1000) Mod 4294967296.0 > 7200000 Then
             Assert.Equal(1, result.Code)
             Assert.Contains("We recommend to restart this computer", result.Box)
         Else
