@@ -51,7 +51,7 @@ namespace V4NET
 		{
 			// A field starts with no native pointer attached. Subclasses attach one through the
 			// pointer constructor.
-			mpField = (fbl.I_Field *)((void *)0);
+			mpField = null;
 		}
 
 		public virtual unsafe void Dispose() { __setInternalPointer(null); }
@@ -110,7 +110,7 @@ namespace V4NET
 			// exception with its stack trace. The same pattern appears in the other constructors
 			// that use vNOHANDLERVAR.
 			try {
-				mpBlob = (fbl.I_FldBlob *)((void *)0);
+				mpBlob = null;
 				vNOHANDLERVAR = true;
 			}
 			catch {
@@ -130,7 +130,7 @@ namespace V4NET
 		{
 			base.Dispose();
 			if (mpBlob != null) {
-				mpBlob = (fbl.I_FldBlob *)((void *)0);
+				mpBlob = null;
 			}
 		}
 
@@ -143,7 +143,7 @@ namespace V4NET
 		public virtual unsafe void Dispose()
 		{
 			fbl.Ref.Release(mpIter);
-			mpIter = (fbl.SetIterator *)((void *)0);
+			mpIter = null;
 		}
 
 		public unsafe fbl.SetIterator *__getInternalPointerIterator()
@@ -159,7 +159,7 @@ namespace V4NET
 
 		public unsafe VSet()
 		{
-			mpSet = (fbl.Set *)((void *)0);
+			mpSet = null;
 		}
 
 		public virtual unsafe fbl.Set *__getInternalPointer()
@@ -207,7 +207,7 @@ namespace V4NET
 		{
 			base.Dispose();
 			if (mpArraySet != null) {
-				mpArraySet = (fbl.ArraySet *)((void *)0);
+				mpArraySet = null;
 			}
 		}
 
@@ -225,7 +225,7 @@ namespace V4NET
 	{
 		public unsafe VCursor()
 		{
-			mpCursor = (fbl.vsql.I_Cursor *)((void *)0);
+			mpCursor = null;
 		}
 
 		public unsafe VCursor(fbl.vsql.I_Cursor *pCursor)
@@ -236,7 +236,7 @@ namespace V4NET
 		public virtual unsafe void Dispose()
 		{
 			fbl.Ref.Release(mpCursor);
-			mpCursor = (fbl.vsql.I_Cursor *)((void *)0);
+			mpCursor = null;
 		}
 
 		public virtual unsafe fbl.vsql.I_Cursor *__getInternalPointer()
@@ -256,7 +256,7 @@ namespace V4NET
 
 		public unsafe VQueryResult()
 		{
-			mpQueryResult = (fbl.vsql.QueryResult *)((void *)0);
+			mpQueryResult = null;
 		}
 
 		public unsafe fbl.vsql.QueryResult *__getInternalPointer()
@@ -316,7 +316,7 @@ namespace V4NET
 		public virtual unsafe void Dispose()
 		{
 			fbl.Ref.Release(mpServer);
-			mpServer = (fbl.vsql.I_Server *)((void *)0);
+			mpServer = null;
 		}
 
 		public virtual unsafe fbl.vsql.I_Server *__getInternalPointer_Server()
@@ -351,7 +351,7 @@ namespace V4NET
 		{
 			base.Dispose();
 			if (mpBitSet != null) {
-				mpBitSet = (fbl.BitSet *)((void *)0);
+				mpBitSet = null;
 			}
 		}
 
@@ -369,7 +369,7 @@ namespace V4NET
 	{
 		public unsafe VLink()
 		{
-			mpLink = (fbl.I_Link *)((void *)0);
+			mpLink = null;
 		}
 
 		/// <summary>
@@ -390,7 +390,7 @@ namespace V4NET
 	{
 		public unsafe VTable()
 		{
-			mpTable = (fbl.I_Table *)((void *)0);
+			mpTable = null;
 		}
 
 		public virtual unsafe void Dispose() { __setInternalPointer(null); }
@@ -683,7 +683,7 @@ namespace V4NET
 		{
 			bool vNOHANDLERVAR = false;
 			try {
-				mpStringField = (fbl.I_FldString *)((void *)0);
+				mpStringField = null;
 				vNOHANDLERVAR = true;
 			}
 			catch {
@@ -698,7 +698,7 @@ namespace V4NET
 		{
 			base.Dispose();
 			if (mpStringField != null) {
-				mpStringField = (fbl.I_FldString *)((void *)0);
+				mpStringField = null;
 			}
 		}
 
@@ -716,7 +716,7 @@ namespace V4NET
 		{
 			bool vNOHANDLERVAR = false;
 			try {
-				mpStringField = (fbl.I_FldString *)((void *)0);
+				mpStringField = null;
 				vNOHANDLERVAR = true;
 			}
 			catch {
@@ -731,7 +731,7 @@ namespace V4NET
 		{
 			base.Dispose();
 			if (mpStringField != null) {
-				mpStringField = (fbl.I_FldString *)((void *)0);
+				mpStringField = null;
 			}
 		}
 
