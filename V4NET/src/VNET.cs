@@ -104,17 +104,17 @@ namespace V4NET
 
 		public unsafe VBLOB()
 		{
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			// The flag becomes true only after the field has been initialised. Dispose therefore
 			// runs only if the failure came first, and the bare throw rethrows the original
 			// exception with its stack trace. The same pattern appears in the other constructors
-			// that use vNOHANDLERVAR.
+			// that use vInitialised.
 			try {
 				mpBlob = null;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
@@ -185,13 +185,13 @@ namespace V4NET
 	{
 		public unsafe VArraySet(fbl.ArraySet *pArraySet)
 		: base((fbl.Set *)pArraySet) {
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			try {
 				mpArraySet = pArraySet;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
@@ -334,13 +334,13 @@ namespace V4NET
 	{
 		public unsafe VBitSet(fbl.BitSet *pBitSet)
 		: base((fbl.Set *)pBitSet) {
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			try {
 				mpBitSet = pBitSet;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
@@ -531,14 +531,14 @@ namespace V4NET
 	{
 		public VObjectPtr()
 		{
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			try {
 				// The link starts out detached. It must be set before any forwarding member runs.
 				mpVNETLink = null;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
@@ -681,13 +681,13 @@ namespace V4NET
 
 		public unsafe VString()
 		{
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			try {
 				mpStringField = null;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
@@ -714,13 +714,13 @@ namespace V4NET
 
 		public unsafe VText()
 		{
-			bool vNOHANDLERVAR = false;
+			bool vInitialised = false;
 			try {
 				mpStringField = null;
-				vNOHANDLERVAR = true;
+				vInitialised = true;
 			}
 			catch {
-				if (!vNOHANDLERVAR) {
+				if (!vInitialised) {
 						Dispose();
 				}
 				throw;
