@@ -596,19 +596,18 @@ namespace V4NET
 		public virtual  IVBitSet FindAllLinked(IVTable inTableA, IVTable inTableB, EVRecursionDirection inRecursionDirection) { return mpVNETLink.FindAllLinked(inTableA, inTableB, inRecursionDirection); }
 		public virtual void LinkRecords(uint inLeft, uint inRight) { mpVNETLink.LinkRecords(inLeft, inRight); }
 		/// <summary>
-		/// Every VLink2 is a VLink, so this cast succeeds whenever a link is attached. When
-		/// mpVNETLink is null, the call silently does nothing instead of throwing, unlike the
+		/// When mpVNETLink is null, the call silently does nothing instead of throwing, unlike the
 		/// overloads that call mpVNETLink directly.
 		/// </summary>
-		public virtual void LinkRecords(uint[] inKeys) { VLink vNETLink = mpVNETLink as VLink; if (vNETLink != null) {  vNETLink.LinkRecords(inKeys);} }
+		public virtual void LinkRecords(uint[] inKeys) { mpVNETLink?.LinkRecords(inKeys); }
 		public virtual void UnlinkRecords(uint inLeft, uint inRight) { mpVNETLink.UnlinkRecords(inLeft, inRight); }
 		/// <summary>
 		/// This overload defaults the recursion direction to kFromParentToChild. Like the array
 		/// overloads, it becomes a no-op when no link is attached.
 		/// </summary>
-		public virtual void UnlinkRecords(uint inRecID, IVTable inTableA) { VLink vNETLink = mpVNETLink as VLink; if (vNETLink != null) {  vNETLink.UnlinkRecords(inRecID, inTableA, EVRecursionDirection.kFromParentToChild);} }
-		public virtual void UnlinkRecords(uint inRecID, IVTable inTableA, EVRecursionDirection inRecursionDirection) { VLink vNETLink = mpVNETLink as VLink; if (vNETLink != null) {  vNETLink.UnlinkRecords(inRecID, inTableA, inRecursionDirection);} }
-		public virtual void UnlinkRecords(uint[] inKeys) { VLink vNETLink = mpVNETLink as VLink; if (vNETLink != null) { vNETLink.UnlinkRecords(inKeys); } }
+		public virtual void UnlinkRecords(uint inRecID, IVTable inTableA) { mpVNETLink?.UnlinkRecords(inRecID, inTableA, EVRecursionDirection.kFromParentToChild); }
+		public virtual void UnlinkRecords(uint inRecID, IVTable inTableA, EVRecursionDirection inRecursionDirection) { mpVNETLink?.UnlinkRecords(inRecID, inTableA, inRecursionDirection); }
+		public virtual void UnlinkRecords(uint[] inKeys) { mpVNETLink?.UnlinkRecords(inKeys); }
 		public virtual void DeleteLinkedRecords(uint inRecID, IVTable inTableA) { mpVNETLink.DeleteLinkedRecords(inRecID, inTableA, EVRecursionDirection.kFromParentToChild); }
 		public virtual void DeleteLinkedRecords(uint inRecID, IVTable inTableA, EVRecursionDirection inRecursionDirection) { mpVNETLink.DeleteLinkedRecords(inRecID, inTableA, inRecursionDirection); }
 		public virtual void DeleteAllLinkedRecords(IVTable inTableA) { mpVNETLink.DeleteAllLinkedRecords(inTableA, EVRecursionDirection.kFromParentToChild); }
