@@ -648,24 +648,23 @@ namespace V4NET
 			// The header is 40 bytes long. If any of those bytes can't be read, the method returns
 			// 0 instead of faulting, so callers can't tell an unreadable header from a bitmap with
 			// no palette.
-			if (Module1.IsBadReadPtr((void *)lpBI, 40)!=0) {
+			if (Module1.IsBadReadPtr(lpBI, 40)!=0) {
 				return 0;
 			}
 			uint dwClrUsed;
 			ushort wBitCount;
-			// Offset 32 holds biClrUsed. A non-zero value there is the exact palette size and
-			// takes priority over the bit count.
-			dwClrUsed = (uint)(*(int *)((byte *)lpBI + 32));
+			// A non-zero biClrUsed is the exact palette size and takes priority over the bit count.
+			dwClrUsed = lpBI->biClrUsed;
 			if (dwClrUsed!=0) {
 				return dwClrUsed;
 			}
-			// Offset 14 holds biBitCount, which is used only when biClrUsed is 0.
-			wBitCount = *(ushort *)((byte *)lpBI + 14);
+			// biBitCount is used only when biClrUsed is 0.
+			wBitCount = lpBI->biBitCount;
 			// Depths below 16 bits get a full palette of 2^bits entries: 1 bit gives 2, 4 bits
 			// give 16 and 8 bits give 256. Depths of 16, 24 or 32 bits store colours directly, so
 			// they fall through to 0.
 			if (wBitCount<16) {
-				return (uint)(1<<(int)wBitCount);
+				return (uint)(1<<wBitCount);
 			}
 			return 0;
 		}
